@@ -16,6 +16,7 @@ Public Class ClientStatusRequest
         Timer1.Interval = 10000
         Timer1.Enabled = False
         AddHandler Timer1.Tick, AddressOf Timer1_Tick
+        AddHandler webClient.DownloadStringCompleted, AddressOf Clients_List_Download_Completed
 
     End Sub
 
@@ -55,8 +56,6 @@ Public Class ClientStatusRequest
 
     Private Sub DownloadStringInBackground(ByVal address As String)
 
-        AddHandler webClient.DownloadStringCompleted, AddressOf Clients_List_Download_Completed
-
         If webClient.IsBusy Then
             RaiseEvent Clients_List_Downloaded(False)
         Else
@@ -85,7 +84,7 @@ Public Class ClientStatusRequest
                 RaiseEvent Clients_List_Downloaded(False)
             Else
                 If UpdateDataTable(EneStr) Then
-                    Call SaveUnicodeTextFile(myLocalFilename, EneStr)
+                    Call SaveUnicodeTextFile(myMainPath & myLocalFilename, EneStr)
                     myClientsListDownloaded = True
                     RaiseEvent Clients_List_Downloaded(True)
                     myInternetConnction = True
@@ -266,6 +265,7 @@ Public Class ClientStatusRequest
                         End If
                     End If
                 End If
+                RaiseEvent client_status_received(StatusStr, Details, File_Expiration_date, Client_Expiration_date, Client_ID, EnableDryContact)
                 Return StatusStr
             End If
         Catch ex As Exception

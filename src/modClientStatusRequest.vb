@@ -10,6 +10,20 @@ Public Module modClientStatusRequest
            "client_ID", "Installer_Name", "local_ID", "status", "installation_date_ymd", "expiration_date_ymd", "expiration_date", "Service_Right_ymd", "Service_Right", "EnableDryContact"}
 
     Public Sub SaveClientListTable(ByVal filename As String)
+        Dim txt As String = dtClientList.TableName & SepTableName
+        Dim Cells As New List(Of String)
+        For Each Col As DataColumn In dtClientList.Columns
+            Cells.Add(Col.ColumnName)
+        Next
+        txt &= String.Join(sTab, Cells) & sNewLine
+        For Each Row As DataRow In dtClientList.Select()
+            Cells.Clear()
+            For Each Item As Object In Row.ItemArray
+                If Item.ToString = "" Then Cells.Add("^^") Else Cells.Add(Item.ToString.Replace(vbCrLf, "$$"))
+            Next
+            txt &= String.Join(sTab, Cells) & sNewLine
+        Next
+        Call SaveUnicodeTextFile(filename, ENECRYPTION(txt, myKey, False))
     End Sub
 
 
