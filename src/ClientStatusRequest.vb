@@ -88,6 +88,8 @@ Public Class ClientStatusRequest
                     myClientsListDownloaded = True
                     RaiseEvent Clients_List_Downloaded(True)
                     myInternetConnction = True
+                Else
+                    RaiseEvent Clients_List_Downloaded(False)
                 End If
             End If
 

@@ -146,11 +146,12 @@ TryAgain:
         Try
             Dim request As Net.WebRequest = Net.WebRequest.Create(URL)
 
-            Dim response As Net.WebResponse = request.GetResponse
-            Dim objreader As IO.StreamReader
-            Dim objstream As IO.Stream = response.GetResponseStream
-            objreader = New IO.StreamReader(objstream)
-            Return objreader.ReadToEnd()
+            Using response As Net.WebResponse = request.GetResponse
+                Dim objreader As IO.StreamReader
+                Dim objstream As IO.Stream = response.GetResponseStream
+                objreader = New IO.StreamReader(objstream)
+                Return objreader.ReadToEnd()
+            End Using
 
         Catch ex As Exception
             Return ""

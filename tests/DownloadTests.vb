@@ -101,11 +101,17 @@ Public Class DownloadTests
         Dim Heard = Listen(Req)
         Using Server As New ListServer
             Server.Texts("/empty.txt") = ""
-            Req.prWeb_Address = Server.Address & "empty.txt"
-            Req.clients_List_request()
-            Pump(Function() Heard.Count >= 1, 10)
-            Pump(Function() False, 0.3)
-            Assert.Equal({False}, Heard)
+            dtClientList = CreateNewTable("31-12-27") ' a list with no clients yet
+            SaveClientListTable(Req.prMainPath & "none.txt")
+            Server.Texts("/none.txt") = File.ReadAllText(Req.prMainPath & "none.txt")
+            For Each Name In {"empty.txt", "none.txt"}
+                Heard.Clear()
+                Req.prWeb_Address = Server.Address & Name
+                Req.clients_List_request()
+                Pump(Function() Heard.Count >= 1, 10)
+                Pump(Function() False, 0.3)
+                Assert.Equal({False}, Heard)
+            Next
 
             Heard.Clear()
             Req.prWeb_Address = Server.Address & "hang"
