@@ -135,8 +135,6 @@ Public Class ClientStatusRequest
                 Return False
             End If
 
-            Dim TableName As String = dtClientList.TableName
-
 
             Stage = 2
             dvClientList = dtClientList.DefaultView

@@ -57,14 +57,11 @@ Public Module modClientStatusRequest
     Friend Function ConvertStrToDate(ByVal str As String, Optional ByVal Order As String = "dmy") As Date
         Try
             Dim Dt() As String = str.Split("-")
-            Dim NewDate As Date
             Select Case Order
                 Case "ymd"
-                    NewDate = New Date(2000 + CInt(Dt(0)), CInt(Dt(1)), CInt(Dt(2)))
-                    Return NewDate
+                    Return New Date(2000 + CInt(Dt(0)), CInt(Dt(1)), CInt(Dt(2)))
                 Case Else
-                    NewDate = New Date(2000 + CInt(Dt(2)), CInt(Dt(1)), CInt(Dt(0)))
-                    Return NewDate
+                    Return New Date(2000 + CInt(Dt(2)), CInt(Dt(1)), CInt(Dt(0)))
 
             End Select
 
@@ -147,10 +144,7 @@ TryAgain:
             Dim request As Net.WebRequest = Net.WebRequest.Create(URL)
 
             Using response As Net.WebResponse = request.GetResponse
-                Dim objreader As IO.StreamReader
-                Dim objstream As IO.Stream = response.GetResponseStream
-                objreader = New IO.StreamReader(objstream)
-                Return objreader.ReadToEnd()
+                Return New IO.StreamReader(response.GetResponseStream).ReadToEnd()
             End Using
 
         Catch ex As Exception
@@ -240,12 +234,11 @@ TryAgain:
             Try
                 strm1 = New IO.FileStream(FileName, IO.FileMode.OpenOrCreate, IO.FileAccess.Read)
                 Dim sread As New IO.StreamReader(strm1)
-                Dim myStr As String = sread.ReadToEnd
+                Str = sread.ReadToEnd
                 strm1.Close()
                 sread.Close()
                 sread = Nothing
                 strm1 = Nothing
-                Str = myStr
                 Exit Do
 
             Catch ex As Exception
@@ -265,7 +258,7 @@ TryAgain:
         Dim filename As String
         filename = myMainPath & LocalFilename
         If My.Computer.FileSystem.FileExists(filename) Then
-            Return OpenUnicodeTextFile(myMainPath & LocalFilename)
+            Return OpenUnicodeTextFile(filename)
         Else
             MsgBox(LocalFilename & vbCrLf & "File not found")
             dtClientList = Nothing
