@@ -284,8 +284,6 @@ TryAgain:
                     Else
                         Ch += Key(ChKey)
                     End If
-                Else
-                    Ch = Ch
                 End If
                 buf &= ChrW(Ch)
                 If buf.Length > 256 Then
@@ -295,7 +293,6 @@ TryAgain:
             Next
             FD &= buf
         Catch ex As Exception
-            ex = ex
         End Try
         Return FD
     End Function
