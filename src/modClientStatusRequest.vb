@@ -309,13 +309,13 @@ TryAgain:
 
     End Function
     Public Function TicksToDays(ByVal Ticks As Long) As Integer
-        Return CInt(Ticks / 10000000 / 24 / 3600)
+        Return CInt(Ticks / TimeSpan.TicksPerSecond / 24 / 3600)
     End Function
     Public Function TicksToSeconds(ByVal Ticks As Long) As Long
-        Return CLng(Ticks / 10000000)
+        Return CLng(Ticks / TimeSpan.TicksPerSecond)
     End Function
     Public Function TicksToMintues(ByVal Ticks As Long) As Long
-        Return CLng(Ticks / 10000000 / 60)
+        Return CLng(Ticks / TimeSpan.TicksPerSecond / 60)
     End Function
 
 End Module
